@@ -70,7 +70,9 @@ Public Class JobTests
     <Fact>
     Public Sub Job07_FtsServiceGetsLowLatencyValues()
         Dim service = C & "Services\nvlddmkm"
-        Assert.Equal(21, HKLM.OpenSubKey(service).ValueCount)
+        Using key = HKLM.OpenSubKey(service)
+            Assert.Equal(21, key.ValueCount)
+        End Using
         Assert.Equal(1, Value(HKLM, service, "Display%dispnum%_PipeOptimizationEnable"))
         Assert.Equal(32, Value(HKLM, service, "PciLatencyTimerControl"))
         Assert.Equal(1, Value(HKLM, service & "\FTS", "EnableRID61684"))
@@ -84,7 +86,9 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job09_PschedAdaptersAreRemoved()
-        Assert.Empty(HKLM.OpenSubKey(C & "Services\Psched\Parameters\Adapters").GetSubKeyNames())
+        Using adapters = HKLM.OpenSubKey(C & "Services\Psched\Parameters\Adapters")
+            Assert.Empty(adapters.GetSubKeyNames())
+        End Using
     End Sub
 
     <Fact>
