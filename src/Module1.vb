@@ -155,7 +155,7 @@ Module Module1
                     subkey.SetValue(kvp.Key, kvp.Value, RegistryValueKind.DWord)
                 Next
                 WriteLog("Enabling Low Latency in NVIDIA Driver")
-                CType(subkey.OpenSubKey("FTS", True), RegistryKey).SetValue("EnableRID61684", 1, RegistryValueKind.DWord)
+                subkey.OpenSubKey("FTS", True).SetValue("EnableRID61684", 1, RegistryValueKind.DWord)
                 WriteLog("Enabling SILK Option in NVIDIA Control Panel")
             End If
 
@@ -514,15 +514,14 @@ Module Module1
         Next
 
         If monitorCount > 0 Then
-            Dim ls As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Avalon.Graphics", True)
-            Dim x = New List(Of RegistryKey)
-            x.Add(ls)
-            x.Add(My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\WOW6432Node\Microsoft\Avalon.Graphics", True))
-            x.Add(My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Avalon.Graphics", True))
+            Dim avalonKeys = New List(Of RegistryKey)
+            avalonKeys.Add(My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Avalon.Graphics", True))
+            avalonKeys.Add(My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\WOW6432Node\Microsoft\Avalon.Graphics", True))
+            avalonKeys.Add(My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Avalon.Graphics", True))
 
             ' All three Avalon.Graphics keys must exist. A missing one leaves Nothing in the list
             ' and ends the run.
-            For Each k In x
+            For Each k In avalonKeys
 
                 For i = 1 To monitorCount
                     Dim disp As RegistryKey
