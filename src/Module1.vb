@@ -268,11 +268,11 @@ Module Module1
         Next
 
 
-        Dim networkKey As RegistryKey
-        networkKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\Class\{71a27cdd-812a-11d0-bec7-08002be2092f}", True)
+        Dim volumeKey As RegistryKey
+        volumeKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\Class\{71a27cdd-812a-11d0-bec7-08002be2092f}", True)
 
-        If networkKey.GetValueNames.Contains("LowerFilters", StringComparer.OrdinalIgnoreCase) Then
-            Dim filters As String() = networkKey.GetValue("LowerFilters")
+        If volumeKey.GetValueNames.Contains("LowerFilters", StringComparer.OrdinalIgnoreCase) Then
+            Dim filters As String() = volumeKey.GetValue("LowerFilters")
             Dim newFilters As New List(Of String)
             For Each filter In filters
                 If Not filter.ToLower.Contains("iorate") AndAlso
@@ -282,40 +282,40 @@ Module Module1
             Next
             ' Unlike FilterList, LowerFilters is rewritten and logged whenever it exists, even if
             ' no entry matched.
-            networkKey.SetValue("LowerFilters", newFilters.ToArray, RegistryValueKind.MultiString)
+            volumeKey.SetValue("LowerFilters", newFilters.ToArray, RegistryValueKind.MultiString)
             WriteLog("Removing iorate and rdyboost filters")
         End If
 
 
-        Dim dataKey As RegistryKey
-        dataKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\Class\{4d36e972-e325-11ce-bfc1-08002be10318}", True)
+        Dim networkKey As RegistryKey
+        networkKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\Class\{4d36e972-e325-11ce-bfc1-08002be10318}", True)
 
 
-        For Each subkey_name In dataKey.GetSubKeyNames
-            Dim data As Integer
+        For Each subkey_name In networkKey.GetSubKeyNames
+            Dim network As Integer
             Try
-                data = Integer.Parse(subkey_name)
+                network = Integer.Parse(subkey_name)
             Catch ex As Exception
                 Continue For
             End Try
-            Dim dataInstance As RegistryKey
+            Dim networkInstance As RegistryKey
             Try
-                dataInstance = dataKey.OpenSubKey(subkey_name, True)
+                networkInstance = networkKey.OpenSubKey(subkey_name, True)
             Catch ex As Exception
                 Continue For
             End Try
 
 
-            Dim dataName = subkey_name
+            Dim networkName = subkey_name
             ' This DriverDesc check is case-sensitive, unlike the others. A differently cased name
             ' falls back to the subkey number.
-            If dataInstance.GetValueNames.Contains("DriverDesc") Then
-                dataName = dataInstance.GetValue("DriverDesc")
+            If networkInstance.GetValueNames.Contains("DriverDesc") Then
+                networkName = networkInstance.GetValue("DriverDesc")
             End If
 
             Dim linkageKey As RegistryKey
             Try
-                linkageKey = dataInstance.OpenSubKey("Linkage", True)
+                linkageKey = networkInstance.OpenSubKey("Linkage", True)
             Catch ex As Exception
                 Continue For
             End Try
@@ -341,7 +341,7 @@ Module Module1
 
 
                     linkageKey.SetValue("FilterList", newFilterList.ToArray, RegistryValueKind.MultiString)
-                    WriteLog("Disabling QoS and NdisCap for Network Adapter " & dataName)
+                    WriteLog("Disabling QoS and NdisCap for Network Adapter " & networkName)
                 End If
             End If
 
@@ -360,7 +360,7 @@ Module Module1
                     Next
                     binds.Add("Tcpip6")
                     linkageKey.SetValue("UpperBind", binds.ToArray, RegistryValueKind.MultiString)
-                    WriteLog("Fixing Teredo for " & dataName)
+                    WriteLog("Fixing Teredo for " & networkName)
                 End If
             End If
 
@@ -378,16 +378,16 @@ Module Module1
 
         End Try
 
-        Dim msiAdapters As RegistryKey
-        msiAdapters = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum", False)
+        Dim enumKey As RegistryKey
+        enumKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum", False)
 
         ' The Enum tree is walked as bus, then device, then instance. Only "Device Parameters" is
         ' opened for writing. The bus names "USB" and "PCI" are compared case-sensitively.
-        For Each bus In msiAdapters.GetSubKeyNames
+        For Each bus In enumKey.GetSubKeyNames
 
             Dim busKey As RegistryKey
             Try
-                busKey = msiAdapters.OpenSubKey(bus, False)
+                busKey = enumKey.OpenSubKey(bus, False)
             Catch ex As Exception
                 Continue For
             End Try
@@ -458,21 +458,21 @@ Module Module1
                                     WriteLog("Setting MessageNumberLimit to 256 for " & instance & "\" & device)
                                 End If
 
-                                Dim uAffPolicy = intSettings.OpenSubKey("Affinity Policy", True)
+                                Dim affinityPolicy = intSettings.OpenSubKey("Affinity Policy", True)
 
                                 If bus = "PCI" Then
-                                    uAffPolicy.SetValue("DevicePolicy", &H5, RegistryValueKind.DWord)
+                                    affinityPolicy.SetValue("DevicePolicy", &H5, RegistryValueKind.DWord)
                                     WriteLog("Setting DevicePolicy to 5 for " & instance & "\" & device)
                                 Else
-                                    uAffPolicy.SetValue("DevicePolicy", &H3, RegistryValueKind.DWord)
+                                    affinityPolicy.SetValue("DevicePolicy", &H3, RegistryValueKind.DWord)
                                     WriteLog("Setting DevicePolicy to 3 for " & instance & "\" & device)
                                 End If
 
-                                uAffPolicy.SetValue("DevicePriority", &H3, RegistryValueKind.DWord)
+                                affinityPolicy.SetValue("DevicePriority", &H3, RegistryValueKind.DWord)
                                 WriteLog("Setting DevicePriority to 3 for " & instance & "\" & device)
 
-                                If uAffPolicy.GetValueNames.Contains("AssignmentSetOverride", StringComparer.OrdinalIgnoreCase) Then
-                                    uAffPolicy.DeleteValue("AssignmentSetOverride")
+                                If affinityPolicy.GetValueNames.Contains("AssignmentSetOverride", StringComparer.OrdinalIgnoreCase) Then
+                                    affinityPolicy.DeleteValue("AssignmentSetOverride")
                                     WriteLog("Deleting AssignmentSetOverride for " & instance & "\" & device)
                                 End If
                             End If
