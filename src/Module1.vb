@@ -207,7 +207,7 @@ Module Module1
                     ' Adapter subkeys are zero-based and display numbers are one-based. For
                     ' example, instance "0000" gets Display1_PipeOptimizationEnable and "0001"
                     ' gets Display2_PipeOptimizationEnable.
-                    key = key.Replace("%dispnum%", (Integer.Parse(subkey_name) + 1).ToString)
+                    key = key.Replace("%dispnum%", (adapter + 1).ToString)
                 End If
                 adapterKey.SetValue(key, kvp.Value, RegistryValueKind.DWord)
             Next
@@ -548,7 +548,7 @@ Module Module1
         svc.OpenSubKey("LanmanServer\Parameters", True).SetValue("MaxWorkItems", Environment.ProcessorCount, RegistryValueKind.DWord)
         svc.OpenSubKey("LanmanWorkstation\Parameters", True).SetValue("MaxThreads", Environment.ProcessorCount, RegistryValueKind.DWord)
         WriteLog("Setting AdditionalCriticalWorkerThreads, AdditionalDelayedWorkerThreads, MaxWorkItems and MaxThreads to " & Environment.ProcessorCount)
-        WriteLog("Restricting APIC Cluster to " & ((Environment.ProcessorCount) + 1).ToString)
+        WriteLog("Restricting APIC Cluster to " & (Environment.ProcessorCount + 1).ToString)
         ' Process.Start does not wait and the exit codes are never read. A failing bcdedit or
         ' netsh call is not logged, and the tool may exit while these calls are still running.
         Process.Start("bcdedit", "/set numproc " & Environment.ProcessorCount.ToString)
