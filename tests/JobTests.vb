@@ -52,7 +52,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job05_AudioSrvLeavesMMCSS()
-        Assert.Equal({"RpcSs"}, Value(HKLM, C & "Services\AudioSrv", "DependOnService"))
+        Assert.Equal({"AudioEndpointBuilder", "RpcSs"}, Value(HKLM, C & "Services\AudioSrv", "DependOnService"))
     End Sub
 
     <Fact>
@@ -63,7 +63,7 @@ Public Class JobTests
         Assert.Equal(0, Value(HKLM, params, "IoLatencyCap"))
         Assert.Null(Value(HKLM, C & "Services\LanmanServer\Parameters", "IoLatencyCap"))
         Assert.Equal(0, Value(HKLM, params & "\Device", "EnableHIPM"))
-        Assert.Equal(0, Value(HKLM, params & "\Device", "dipmMode"))
+        Assert.Equal(0, Value(HKLM, params & "\Device", "EnableDIPM"))
         Assert.Equal(1, Value(HKLM, params & "\Device", "NcqDisabled"))
     End Sub
 
@@ -71,7 +71,8 @@ Public Class JobTests
     Public Sub Job07_FtsServiceGetsLowLatencyValues()
         Dim service = C & "Services\nvlddmkm"
         Using key = HKLM.OpenSubKey(service)
-            Assert.Equal(21, key.ValueCount)
+            ' Start and the 21 low latency values.
+            Assert.Equal(22, key.ValueCount)
         End Using
         Assert.Equal(1, Value(HKLM, service, "Display%dispnum%_PipeOptimizationEnable"))
         Assert.Equal(32, Value(HKLM, service, "PciLatencyTimerControl"))
@@ -128,7 +129,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job15_FilterListAndUpperBind()
-        Assert.Equal({"a-b"}, Value(HKLM, Linkage, "FilterList"))
+        Assert.Equal({"{8E6B1C32-2D3F-4C6A-9A41-3B0D2C7E9F10}-{5CBF81BF-5055-47CD-9055-A76B2B4E3697}-0000"}, Value(HKLM, Linkage, "FilterList"))
         Assert.Equal({"Tcpip", "NdisUio", "Tcpip6"}, Value(HKLM, Linkage, "UpperBind"))
     End Sub
 
@@ -139,7 +140,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job17_DeviceIdleAndInterruptPolicy()
-        Dim device = C & "Enum\SCSI\Disk\1\Device Parameters\"
+        Dim device = C & "Enum\SCSI\Disk&Ven_NVMe&Prod_Samsung_SSD_970\5&1f7b3b1&0&000000\Device Parameters\"
         Assert.Equal(0, Value(HKLM, device & "StorPort", "EnableIdlePowerManagement"))
         Assert.Equal(3, Value(HKLM, device & "Interrupt Management\Affinity Policy", "DevicePolicy"))
         Assert.Equal(3, Value(HKLM, device & "Interrupt Management\Affinity Policy", "DevicePriority"))
@@ -149,8 +150,9 @@ Public Class JobTests
     <Fact>
     Public Sub Job18_LiteThemesAreWritten()
         Dim theme = Path.Combine(M.Work, MachineFixture.Themes)
-        Assert.Equal("Path=%ResourceDir%\Themes\Aero\Aerolite.msstyles", File.ReadAllText(theme & "aerolite.theme"))
-        Assert.Equal("Light=%ResourceDir%\Themes\Aero\Aerolite.msstyles", File.ReadAllText(theme & "lightlite.theme"))
+        Dim source = Path.Combine(MachineFixture.Machine, "Themes")
+        Assert.Equal(File.ReadAllText(Path.Combine(source, "aero.theme")).Replace("Aero.msstyles", "Aerolite.msstyles"), File.ReadAllText(theme & "aerolite.theme"))
+        Assert.Equal(File.ReadAllText(Path.Combine(source, "Light.theme")).Replace("Aero.msstyles", "Aerolite.msstyles"), File.ReadAllText(theme & "lightlite.theme"))
     End Sub
 
     <Fact>
